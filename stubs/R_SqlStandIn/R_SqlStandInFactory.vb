@@ -79,10 +79,6 @@ Public Class R_SqlStandInConnection
         Connection.Close()
     End Sub
 
-    Public Overrides Sub EnlistTransaction(transaction As Transactions.Transaction)
-        Connection.EnlistTransaction(transaction)
-    End Sub
-
     Protected Overrides Function BeginDbTransaction(isolationLevel As IsolationLevel) As DbTransaction
         Return Connection.BeginTransaction(isolationLevel)
     End Function

@@ -98,18 +98,18 @@ Public Class R_Utility
     ''' The behaviors configured under that name in system.serviceModel/behaviors/serviceBehaviors.
     ''' </summary>
     Public Shared Function _GetServiceBehavior(ByVal pcName As String) As List(Of IServiceBehavior)
-        Return _CreateBehaviors(Of IServiceBehavior)(_GetBehaviorsSection()?.ServiceBehaviors, pcName)
+        Return _CreateBehaviors(Of IServiceBehavior)(_GetBehaviorsSection().ServiceBehaviors, pcName)
     End Function
 
     ''' <summary>
     ''' The behaviors configured under that name in system.serviceModel/behaviors/endpointBehaviors.
     ''' </summary>
     Public Shared Function _GetEndPointBehavior(ByVal pcName As String) As List(Of IEndpointBehavior)
-        Return _CreateBehaviors(Of IEndpointBehavior)(_GetBehaviorsSection()?.EndpointBehaviors, pcName)
+        Return _CreateBehaviors(Of IEndpointBehavior)(_GetBehaviorsSection().EndpointBehaviors, pcName)
     End Function
 
     Private Shared Function _GetBehaviorsSection() As BehaviorsSection
-        Return TryCast(ConfigurationManager.GetSection("system.serviceModel/behaviors"), BehaviorsSection)
+        Return CType(ConfigurationManager.GetSection("system.serviceModel/behaviors"), BehaviorsSection)
     End Function
 
     Private Shared Function _CreateBehaviors(Of T)(ByVal poCollection As ConfigurationElementCollection, ByVal pcName As String) As List(Of T)
@@ -117,7 +117,7 @@ Public Class R_Utility
         ' Each configured element creates its behavior through BehaviorExtensionElement's
         ' protected CreateBehavior, as WCF does when it applies the configuration itself.
         Dim loCreate As MethodInfo = GetType(BehaviorExtensionElement).GetMethod("CreateBehavior", BindingFlags.Instance Or BindingFlags.NonPublic)
-        For Each loBehaviors As ConfigurationElement In If(poCollection, New List(Of ConfigurationElement)())
+        For Each loBehaviors As ConfigurationElement In poCollection
             If CStr(loBehaviors.ElementInformation.Properties("name").Value) = pcName Then
                 For Each loElement As BehaviorExtensionElement In CType(loBehaviors, IEnumerable)
                     loResult.Add(CType(loCreate.Invoke(loElement, Nothing), T))

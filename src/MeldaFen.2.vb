@@ -206,6 +206,7 @@ Public Class R_TokenContextInspector
                             R_ContextLogger.Log.Debug("Current thread : " & System.Threading.Thread.CurrentThread.CurrentCulture.NumberFormat.NumberDecimalSeparator)
                         End If
                     Catch ex As Exception
+                        Throw
                     End Try
 
                     R_BackGlobalVar._USER_ID = ""
@@ -216,15 +217,15 @@ Public Class R_TokenContextInspector
                     R_BackGlobalVar._CULTURE_MENU = 1
                     R_BackGlobalVar._CHUNK_SIZE = 131072
                     Try
-                        R_BackGlobalVar._USER_ID = CType(R_Common.R_Context._GetInternalContext(USER_ID), String)
+                        R_BackGlobalVar._USER_ID = CType(If(R_Common.R_Context._GetInternalContext(USER_ID), R_BackGlobalVar._USER_ID), String)
                     Catch ex As Exception
                     End Try
                     Try
-                        R_BackGlobalVar._PROGRAM_ID = CType(R_Common.R_Context._GetInternalContext("PROGRAM_ID"), String)
+                        R_BackGlobalVar._PROGRAM_ID = CType(If(R_Common.R_Context._GetInternalContext("PROGRAM_ID"), R_BackGlobalVar._PROGRAM_ID), String)
                     Catch ex As Exception
                     End Try
                     Try
-                        R_BackGlobalVar._COMPANY_ID = CType(R_Common.R_Context._GetInternalContext("COMPANY_ID"), String)
+                        R_BackGlobalVar._COMPANY_ID = CType(If(R_Common.R_Context._GetInternalContext("COMPANY_ID"), R_BackGlobalVar._COMPANY_ID), String)
                     Catch ex As Exception
                     End Try
                     Try
@@ -232,15 +233,15 @@ Public Class R_TokenContextInspector
                     Catch ex As Exception
                     End Try
                     Try
-                        R_BackGlobalVar._AUTO_INCREMENT_KeyGUID = CType(R_Common.R_Context._GetInternalContext("AUTO_INCREMENT_KeyGUID"), String)
+                        R_BackGlobalVar._AUTO_INCREMENT_KeyGUID = CType(If(R_Common.R_Context._GetInternalContext("AUTO_INCREMENT_KeyGUID"), R_BackGlobalVar._AUTO_INCREMENT_KeyGUID), String)
                     Catch ex As Exception
                     End Try
                     Try
-                        R_BackGlobalVar._CULTURE_MENU = CType(R_Common.R_Context._GetInternalContext("CULTURE_MENU"), String)
+                        R_BackGlobalVar._CULTURE_MENU = CType(If(R_Common.R_Context._GetInternalContext("CULTURE_MENU"), R_BackGlobalVar._CULTURE_MENU), String)
                     Catch ex As Exception
                     End Try
                     Try
-                        R_BackGlobalVar._CHUNK_SIZE = CType(R_Common.R_Context._GetInternalContext("CHUNK_SIZE"), Integer)
+                        R_BackGlobalVar._CHUNK_SIZE = CType(If(R_Common.R_Context._GetInternalContext("CHUNK_SIZE"), R_BackGlobalVar._CHUNK_SIZE), Integer)
                     Catch ex As Exception
                     End Try
                 Catch ex As Exception

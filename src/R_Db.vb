@@ -218,9 +218,9 @@ Public Class R_Db
                     If (lcConPwd Is Nothing) Then
                         loEx.Add("EBC010", R_ExternalException.R_GetMessageError("EBC010").Trim() + " (Connection " + pcConnectionName.Trim + ")")
                     Else
-                        ' "Pwd=abc" gives "abc" as the second '='-separated piece. A segment with
+                        ' "Pwd=abc=" gives "abc=", everything after the first '='. A segment with
                         ' no '=' is decrypted as a whole.
-                        Dim laConPwd() As String = lcConPwd.Split("=")
+                        Dim laConPwd() As String = lcConPwd.Split(New Char() {"="c}, 2)
                         Dim lcPwd As String
                         Dim llDecrypted As Boolean = False
 

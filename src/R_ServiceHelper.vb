@@ -6,10 +6,10 @@ Imports System.ServiceModel
 Public Class R_TokenHelper
 
     ''' <summary>
-    ''' Both encoding and decoding use this key, so changing it invalidates every token already
-    ''' issued.
+    ''' Both encoding and decoding use this key, read from the appSettings entry
+    ''' R_TOKEN_SIGNING_KEY, so changing it invalidates every token already issued.
     ''' </summary>
-    Private Const UYAH As String = "YOUR_TOKEN_SIGNING_KEY"
+    Private Shared ReadOnly UYAH As String = System.Configuration.ConfigurationManager.AppSettings("R_TOKEN_SIGNING_KEY")
     Public Const TOKEN_TYPE_INTERNAL As String = "_INT_TOKEN"
     Private Const TOKEN_TYPE_THIRD_PARTY As String = "3PARTY"
 

@@ -3,6 +3,8 @@ Public Class TokenTests
     Public Sub IssuedTokenValidates()
         Dim lcToken = R_TokenHelper.GenerateTokenAccess(New R_AuthenticationData With {.TokenType = R_TokenHelper.TOKEN_TYPE_INTERNAL, .UserID = "U01", .ExpiredDays = 1})
         Assert.True(R_TokenHelper.ValidateTokeAccess(lcToken))
+        ' Signed with the configured key, so services sharing that setting accept it.
+        Assert.Equal("U01", JWT.JsonWebToken.DecodeToObject(lcToken, Configuration.ConfigurationManager.AppSettings("R_TOKEN_SIGNING_KEY"), True)("USERID"))
     End Sub
 
     <Fact>

@@ -9,7 +9,7 @@ Public Class R_TokenHelper
     ''' Both encoding and decoding use this key, read from the appSettings entry
     ''' R_TOKEN_SIGNING_KEY, so changing it invalidates every token already issued.
     ''' </summary>
-    Private Shared ReadOnly UYAH As String = System.Configuration.ConfigurationManager.AppSettings("R_TOKEN_SIGNING_KEY")
+    Private Shared ReadOnly SIGNING_KEY As String = System.Configuration.ConfigurationManager.AppSettings("R_TOKEN_SIGNING_KEY")
     Public Const TOKEN_TYPE_INTERNAL As String = "_INT_TOKEN"
     Private Const TOKEN_TYPE_THIRD_PARTY As String = "3PARTY"
 
@@ -19,23 +19,23 @@ Public Class R_TokenHelper
         Dim llError As R_Common.R_Exception
         Dim loOutDictionary As New Dictionary(Of String, Object)
         Dim lnTotalExpired As Integer
-        Dim lnNow As Date
-        Dim lnDateEpoch As Date
+        Dim ldExpired As Date
+        Dim ldEpoch As Date
 
         llError = New R_Common.R_Exception()
         Try
 
-            lnNow = Date.UtcNow.AddDays(poData.ExpiredDays)
-            lnDateEpoch = New Date(1970, 1, 1, 0, 0, 0, 0, DateTimeKind.Utc)
+            ldExpired = Date.UtcNow.AddDays(poData.ExpiredDays)
+            ldEpoch = New Date(1970, 1, 1, 0, 0, 0, 0, DateTimeKind.Utc)
             ' Expiry is whole UTC minutes since 1970; ExpiredDays = 1 puts it 1440 minutes past
             ' now.
-            lnTotalExpired = Math.Round((lnNow - lnDateEpoch).TotalMinutes)
+            lnTotalExpired = Math.Round((ldExpired - ldEpoch).TotalMinutes)
 
-            loOutDictionary.Add("TYPE", poData.TokenType)
-            loOutDictionary.Add("USERID", poData.UserID)
-            loOutDictionary.Add("EXPIRED", lnTotalExpired)
+            loOutDictionary.Add(R_AuthenticationData.KEYWORD_TYPE, poData.TokenType)
+            loOutDictionary.Add(R_AuthenticationData.KEYWORD_USERID, poData.UserID)
+            loOutDictionary.Add(R_AuthenticationData.KEYWORD_EXPIRED, lnTotalExpired)
 
-            lcToken = JWT.JsonWebToken.Encode(loOutDictionary, UYAH, JwtHashAlgorithm.HS256)
+            lcToken = JWT.JsonWebToken.Encode(loOutDictionary, SIGNING_KEY, JwtHashAlgorithm.HS256)
 
         Catch ex As Exception
             llError.Add(ex)
@@ -50,27 +50,27 @@ Public Class R_TokenHelper
         Dim llError As R_Common.R_Exception
         Dim loOutDictionary As New Dictionary(Of String, Object)
         Dim lnTotalExpired As Integer
-        Dim lnNow As Date
-        Dim lnDateEpoch As Date
+        Dim ldNow As Date
+        Dim ldEpoch As Date
 
         llError = New R_Common.R_Exception()
         Try
             ValidateTokeAccess = False
             ' Passing True verifies the signature; a tampered or malformed token throws and is
             ' raised below.
-            loOutDictionary = JWT.JsonWebToken.DecodeToObject(pcToken, UYAH, True)
+            loOutDictionary = JWT.JsonWebToken.DecodeToObject(pcToken, SIGNING_KEY, True)
 
-            lnNow = Date.UtcNow
-            lnDateEpoch = New Date(1970, 1, 1, 0, 0, 0, 0, DateTimeKind.Utc)
-            lnTotalExpired = Math.Round((lnNow - lnDateEpoch).TotalMinutes)
+            ldNow = Date.UtcNow
+            ldEpoch = New Date(1970, 1, 1, 0, 0, 0, 0, DateTimeKind.Utc)
+            lnTotalExpired = Math.Round((ldNow - ldEpoch).TotalMinutes)
 
             ' A token stays valid through its expiry minute.
-            If CInt(loOutDictionary("EXPIRED")) < lnTotalExpired Then
+            If CInt(loOutDictionary(R_AuthenticationData.KEYWORD_EXPIRED)) < lnTotalExpired Then
                 llError.Add("01", "Token Expired")
                 Exit Try
             End If
 
-            If loOutDictionary("TYPE").ToString().Equals(TOKEN_TYPE_INTERNAL, StringComparison.InvariantCultureIgnoreCase) Then
+            If loOutDictionary(R_AuthenticationData.KEYWORD_TYPE).ToString().Equals(TOKEN_TYPE_INTERNAL, StringComparison.InvariantCultureIgnoreCase) Then
                 ValidateTokeAccess = True
                 Exit Try
             End If

@@ -16,7 +16,6 @@ Public Class R_RegularServiceHostFactory
 
     Protected Overrides Function CreateServiceHost(ByVal serviceType As Type, ByVal baseAddresses() As System.Uri) As ServiceHost
         Dim ServHost As ServiceHost = New ServiceHost(serviceType, baseAddresses)
-        Dim serviceEndpoint As ServiceEndpoint
         Dim serviceBehaviors As List(Of IServiceBehavior)
         Dim endpointBehaviors As List(Of IEndpointBehavior)
 
@@ -24,7 +23,6 @@ Public Class R_RegularServiceHostFactory
         Dim lbind As Binding = New BasicHttpBinding(BindingConfigName)
         Dim ltype As Type = Nothing
 
-        Dim lcError As New R_Exception
         Dim interfaceCount As Integer = serviceType.GetInterfaces().Count
 
         If interfaceCount < 1 Then
@@ -44,7 +42,7 @@ Public Class R_RegularServiceHostFactory
             ltype = serviceType.GetInterfaces().First()
         End If
 
-        serviceEndpoint = ServHost.AddServiceEndpoint(ltype, lbind, "")
+        ServHost.AddServiceEndpoint(ltype, lbind, "")
 
         serviceBehaviors = R_Utility._GetServiceBehavior(ServiceBehaviorConfigName)
         For Each ServBehavior In serviceBehaviors
@@ -74,7 +72,6 @@ Public Class R_StreamingServiceHostFactory
 
     Protected Overrides Function CreateServiceHost(ByVal serviceType As Type, ByVal baseAddresses() As System.Uri) As ServiceHost
         Dim ServHost As ServiceHost = New ServiceHost(serviceType, baseAddresses)
-        Dim serviceEndpoint As ServiceEndpoint
         Dim serviceBehaviors As List(Of IServiceBehavior)
         Dim endpointBehaviors As List(Of IEndpointBehavior)
 
@@ -100,7 +97,7 @@ Public Class R_StreamingServiceHostFactory
             ltype = serviceType.GetInterfaces().First()
         End If
 
-        serviceEndpoint = ServHost.AddServiceEndpoint(ltype, lbind, "")
+        ServHost.AddServiceEndpoint(ltype, lbind, "")
 
         serviceBehaviors = R_Utility._GetServiceBehavior(ServiceBehaviorConfigName)
         For Each ServBehavior In serviceBehaviors
@@ -172,13 +169,13 @@ Public Class R_TokenContextInspector
 
     Public Function AfterReceiveRequest(ByRef request As System.ServiceModel.Channels.Message, ByVal channel As System.ServiceModel.IClientChannel, ByVal instanceContext As System.ServiceModel.InstanceContext) As Object Implements System.ServiceModel.Dispatcher.IDispatchMessageInspector.AfterReceiveRequest
         Dim liContextIdx As Integer
-        Dim lcError As New R_Exception
+        Dim loEx As New R_Exception
         Dim lcService As String
 
         lcService = instanceContext.GetServiceInstance.GetType.Name.Trim
         '2019/07/17 get operation name-----------------
         Dim ContextMsgHdr As System.ServiceModel.Channels.MessageHeaders = System.ServiceModel.OperationContext.Current.IncomingMessageHeaders
-        Dim lcOperation As String = IO.Path.GetFileName(ContextMsgHdr.Action).ToString.Trim()
+        Dim lcOperation As String = IO.Path.GetFileName(ContextMsgHdr.Action).Trim()
 
         Try
             R_ContextLogger.Log.Debug("call service " & lcService.Trim & " | " & lcOperation.Trim)
@@ -190,24 +187,20 @@ Public Class R_TokenContextInspector
                     '2019/05/05 all dictionary compare by .net, not by dictionary c#------------
                     Dim info = New System.Globalization.CultureInfo(System.Globalization.CultureInfo.CurrentCulture.Name)
                     R_Context._SetInternalContext(Of Dictionary(Of String, Object))(request.Headers.GetHeader(Of Dictionary(Of String, Object))(liContextIdx))
-                    Try
-                        If (R_Common.R_Context._GetInternalContext("CULTURE_FORMAT_DecimalSeparator") IsNot Nothing) Then
-                            Dim numberFormatInfo As System.Globalization.NumberFormatInfo = info.NumberFormat
-                            numberFormatInfo.NumberDecimalSeparator = "."
-                            numberFormatInfo.NumberGroupSeparator = ","
-                            Dim dateFormatInfo As System.Globalization.DateTimeFormatInfo = info.DateTimeFormat
-                            dateFormatInfo.LongDatePattern = R_Common.R_Context._GetInternalContext("CULTURE_FORMAT_LongDate")
-                            dateFormatInfo.ShortDatePattern = R_Common.R_Context._GetInternalContext("CULTURE_FORMAT_ShortDate")
-                            dateFormatInfo.LongTimePattern = R_Common.R_Context._GetInternalContext("CULTURE_FORMAT_LongTime")
-                            dateFormatInfo.ShortTimePattern = R_Common.R_Context._GetInternalContext("CULTURE_FORMAT_ShortTime")
-                            'After we specify the separator, we set numberFormatInfo to CurrentThread
-                            System.Threading.Thread.CurrentThread.CurrentCulture = info
-                            R_ContextLogger.Log.Debug("Decimal separator : " & R_Common.R_Context._GetInternalContext("CULTURE_FORMAT_DecimalSeparator"))
-                            R_ContextLogger.Log.Debug("Current thread : " & System.Threading.Thread.CurrentThread.CurrentCulture.NumberFormat.NumberDecimalSeparator)
-                        End If
-                    Catch ex As Exception
-                        Throw
-                    End Try
+                    If (R_Common.R_Context._GetInternalContext("CULTURE_FORMAT_DecimalSeparator") IsNot Nothing) Then
+                        Dim numberFormatInfo As System.Globalization.NumberFormatInfo = info.NumberFormat
+                        numberFormatInfo.NumberDecimalSeparator = "."
+                        numberFormatInfo.NumberGroupSeparator = ","
+                        Dim dateFormatInfo As System.Globalization.DateTimeFormatInfo = info.DateTimeFormat
+                        dateFormatInfo.LongDatePattern = R_Common.R_Context._GetInternalContext("CULTURE_FORMAT_LongDate")
+                        dateFormatInfo.ShortDatePattern = R_Common.R_Context._GetInternalContext("CULTURE_FORMAT_ShortDate")
+                        dateFormatInfo.LongTimePattern = R_Common.R_Context._GetInternalContext("CULTURE_FORMAT_LongTime")
+                        dateFormatInfo.ShortTimePattern = R_Common.R_Context._GetInternalContext("CULTURE_FORMAT_ShortTime")
+                        'After we specify the separator, we set numberFormatInfo to CurrentThread
+                        System.Threading.Thread.CurrentThread.CurrentCulture = info
+                        R_ContextLogger.Log.Debug("Decimal separator : " & R_Common.R_Context._GetInternalContext("CULTURE_FORMAT_DecimalSeparator"))
+                        R_ContextLogger.Log.Debug("Current thread : " & System.Threading.Thread.CurrentThread.CurrentCulture.NumberFormat.NumberDecimalSeparator)
+                    End If
 
                     R_BackGlobalVar._USER_ID = ""
                     R_BackGlobalVar._PROGRAM_ID = ""
@@ -274,18 +267,18 @@ Public Class R_TokenContextInspector
                 Dim loHttpContext As System.ServiceModel.Channels.HttpRequestMessageProperty
 
                 If request.Properties(System.ServiceModel.Channels.HttpRequestMessageProperty.Name) Is Nothing Then
-                    lcError.Add("01", "Token Access not found")
+                    loEx.Add("01", "Token Access not found")
                     Exit Try
                 End If
 
                 loHttpContext = DirectCast(request.Properties(System.ServiceModel.Channels.HttpRequestMessageProperty.Name), System.ServiceModel.Channels.HttpRequestMessageProperty)
                 If loHttpContext.Headers.Item("ACCESS_TOKEN") Is Nothing Then
-                    lcError.Add("01", "Token Access not found")
+                    loEx.Add("01", "Token Access not found")
                     Exit Try
                 End If
 
                 If Not R_TokenHelper.ValidateTokeAccess(loHttpContext.Headers.Item("ACCESS_TOKEN")) Then
-                    lcError.Add("01", "Token Access not valid")
+                    loEx.Add("01", "Token Access not valid")
                     Exit Try
                 End If
                 'Token Handling to DB----------------------------
@@ -320,10 +313,10 @@ Public Class R_TokenContextInspector
             End If
 
         Catch lex As Exception
-            lcError.Add(lex)
+            loEx.Add(lex)
             R_ContextLogger.Log.Error(lex)
         End Try
-        lcError.ConvertAndThrowToServiceExceptionIfErrors()
+        loEx.ConvertAndThrowToServiceExceptionIfErrors()
         Return Nothing
     End Function
 
@@ -335,20 +328,20 @@ Public Class R_TokenContextInspector
         Dim lnTimeOut As Integer
         Dim lnUser As Integer
         Dim loDb As R_Db
-        Dim lcError As New R_Exception
-        Dim lcConnId As DbConnection
+        Dim loEx As New R_Exception
+        Dim loConn As DbConnection
         Dim loRtn As DataTable
 
         loDb = New R_Db()
 
         Try
-            lcConnId = loDb.GetConnection("")
+            loConn = loDb.GetConnection("")
 
             lcQuery = "Select CLICENSE_MODE, NLICENSEE, NTIMEOUT from GST_LICENSE WHERE CCOMPANY_ID='{0}'"
             lcQuery = String.Format(lcQuery, pcCoId.Trim().Replace("'", "''"))
-            loRtn = loDb.SqlExecQuery(lcQuery, lcConnId, False, 0)
+            loRtn = loDb.SqlExecQuery(lcQuery, loConn, False, 0)
             If loRtn.Rows.Count <= 0 Then
-                lcError.Add("01", "License not found")
+                loEx.Add("01", "License not found")
                 Exit Try
             End If
 
@@ -359,54 +352,54 @@ Public Class R_TokenContextInspector
 
             lcQuery = "Select CCOMPUTER_ID from SAT_LOCKING WHERE CCOMPANY_ID='{0}' AND CUSER_ID='{1}'"
             lcQuery = String.Format(lcQuery, pcCoId.Trim().Replace("'", "''"), pcUserId.Trim().Replace("'", "''"))
-            loRtn = loDb.SqlExecQuery(lcQuery, lcConnId, False, 0)
+            loRtn = loDb.SqlExecQuery(lcQuery, loConn, False, 0)
             If loRtn.Rows.Count > 0 Then
                 lcComputerExisting = loRtn.Rows(0).Item("CCOMPUTER_ID").ToString.Trim
 
                 If lcComputerExisting.Equals(pcComputerId.Trim, StringComparison.InvariantCultureIgnoreCase) = False Then
                     'Make Error: Relogin into License
-                    lcError.Add("02", "Please logout, you already inactive in " & lnTimeOut.ToString.Trim & " minutes and you already login with other computer (" & lcComputerExisting & ")")
+                    loEx.Add("02", "Please logout, you already inactive in " & lnTimeOut.ToString.Trim & " minutes and you already login with other computer (" & lcComputerExisting & ")")
                     Exit Try
                 End If
                 'If CCOMPUTER_ID = CCOMPUTER_IDnya then update time
                 lcQuery = "UPDATE SAT_LOCKING SET DLAST_ACTIVITY_DATE=getdate() WHERE CCOMPANY_ID='{0}' AND CUSER_ID='{1}'"
                 lcQuery = String.Format(lcQuery, pcCoId.Trim().Replace("'", "''"), pcUserId.Trim().Replace("'", "''"))
-                loDb.SqlExecNonQuery(lcQuery, lcConnId, False, 0)
+                loDb.SqlExecNonQuery(lcQuery, loConn, False, 0)
             Else
 
                 If lcLicenseMode.Equals("CONCURRENT USER", StringComparison.InvariantCultureIgnoreCase) = True Then
                     lcQuery = "Select JUMLAH=(count(CCOMPANY_ID)) from SAT_LOCKING WHERE CCOMPANY_ID='{0}'"
                     lcQuery = String.Format(lcQuery, pcCoId.Trim.Replace("'", "''"))
-                    loRtn = loDb.SqlExecQuery(lcQuery, lcConnId, False, 0)
+                    loRtn = loDb.SqlExecQuery(lcQuery, loConn, False, 0)
                     lnUser = CInt(loRtn.Rows(0).Item("JUMLAH"))
 
                     If lnUser >= lnNumberOfLic Then
                         'Make Error: License already exceeded
-                        lcError.Add("03", "Please logout, you already inactive in " & lnTimeOut.ToString.Trim & " minutes and concurrent users already exceed License number")
+                        loEx.Add("03", "Please logout, you already inactive in " & lnTimeOut.ToString.Trim & " minutes and concurrent users already exceed License number")
                         Exit Try
                     End If
                 End If
                 lcQuery = "INSERT INTO SAT_LOCKING(CCOMPANY_ID, CUSER_ID, DLOGIN_DATE, DLAST_ACTIVITY_DATE, CCOMPUTER_ID) VALUES('{0}', '{1}', getdate(), getdate(),'{2}')"
                 lcQuery = String.Format(lcQuery, pcCoId.Trim().Replace("'", "''"), pcUserId.Trim().Replace("'", "''"), pcComputerId.Trim.Replace("'", "''"))
-                loDb.SqlExecNonQuery(lcQuery, lcConnId, False, 0)
+                loDb.SqlExecNonQuery(lcQuery, loConn, False, 0)
 
             End If
         Catch ex As Exception
-            lcError.Add(ex)
+            loEx.Add(ex)
         Finally
-            If lcConnId IsNot Nothing Then
-                If (lcConnId.State <> ConnectionState.Closed) Then
-                    lcConnId.Close()
+            If loConn IsNot Nothing Then
+                If (loConn.State <> ConnectionState.Closed) Then
+                    loConn.Close()
                 End If
-                lcConnId.Dispose()
-                lcConnId = Nothing
+                loConn.Dispose()
+                loConn = Nothing
             End If
             If loDb IsNot Nothing Then
                 loDb = Nothing
             End If
         End Try
 
-        lcError.ThrowExceptionIfErrors()
+        loEx.ThrowExceptionIfErrors()
     End Sub
 
     Public Sub BeforeSendReply(ByRef reply As System.ServiceModel.Channels.Message, ByVal correlationState As Object) Implements System.ServiceModel.Dispatcher.IDispatchMessageInspector.BeforeSendReply

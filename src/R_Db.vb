@@ -13,7 +13,7 @@ Imports System.Reflection
 ''' </summary>
 Public Class R_Db
 
-#Region "Value for CommadTimeOut"
+#Region "Value for CommandTimeout"
     ''' <summary>
     ''' Fallback in seconds, used when the configuration section cannot be read. It is also used
     ''' wherever a caller passes a timeout of zero or less.
@@ -34,7 +34,7 @@ Public Class R_Db
         Try
             ' Any failure here leaves the 600-second default, for example a missing section, a
             ' wrong section type or a bad value.
-            _CommandTimeout = CInt(DirectCast(ConfigurationManager.GetSection("SollaniaSectionGroup/R_DBSection"), R_DBSection).CommandTimeout)
+            _CommandTimeout = DirectCast(ConfigurationManager.GetSection("SollaniaSectionGroup/R_DBSection"), R_DBSection).CommandTimeout
         Catch ex As Exception
 
         End Try
@@ -279,25 +279,15 @@ Public Class R_Db
 
     Private Function GetConnectionString() As String
 
-        Dim lcResult As String = ""
         ' Resolves through the cache, so only the first call reads configuration and decrypts the
         ' password.
-        Dim loConAttribute As R_ConnectionAttribute = GetConnectionAttribute(DEFAULT_CONNECTION_NAME)
-
-        lcResult = loConAttribute.ConnectionString
-
-        Return lcResult
+        Return GetConnectionAttribute(DEFAULT_CONNECTION_NAME).ConnectionString
 
     End Function
 
     Private Function GetProvider() As String
 
-        Dim lcResult As String = ""
-        Dim loConAttribute As R_ConnectionAttribute = GetConnectionAttribute(DEFAULT_CONNECTION_NAME)
-
-        lcResult = loConAttribute.Provider
-
-        Return lcResult
+        Return GetConnectionAttribute(DEFAULT_CONNECTION_NAME).Provider
 
     End Function
 

@@ -30,8 +30,7 @@ Public Class R_ExternalException
 
             ' When the context holds no culture, English messages are used.
             If R_Context._GetInternalContext("CULTURE") Is Nothing Then
-                lcString = "en"
-                loCultureInfo = New CultureInfo(lcString)
+                loCultureInfo = New CultureInfo("en")
             Else
                 loCultureInfo = New CultureInfo(R_Context._GetInternalContext("CULTURE").ToString)
             End If
@@ -67,8 +66,7 @@ Public Class R_ExternalException
         Try
 
             If R_Context._GetInternalContext("CULTURE") Is Nothing Then
-                lcString = "en"
-                loCultureInfo = New CultureInfo(lcString)
+                loCultureInfo = New CultureInfo("en")
             Else
                 loCultureInfo = New CultureInfo(R_Context._GetInternalContext("CULTURE").ToString)
             End If

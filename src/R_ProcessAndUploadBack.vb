@@ -230,7 +230,7 @@ Public Class R_ProcessAndUploadBack
         Dim lnCurrCount As Integer
 
         Dim lcArrKey As String()
-        Dim loResult2 As DataTable
+        Dim loCountTable As DataTable
 
         Try
             lcArrKey = poErrorStatusParam.KEY_GUID.Split("|"c)
@@ -250,15 +250,15 @@ Public Class R_ProcessAndUploadBack
                 cSql = String.Format(cSql, poErrorStatusParam.COMPANY_ID.Trim.Replace("'", "''"), poErrorStatusParam.USER_ID.Trim.Replace("'", "''"),
                                      lcGuid.Replace("'", "''"))
 
-                loResult2 = loDb.SqlExecQuery(cSql, Nothing, True, 0)
+                loCountTable = loDb.SqlExecQuery(cSql, Nothing, True, 0)
 
-                Dim loitem2 As R_ErrorStatusReturn
+                Dim loCountItem As R_ErrorStatusReturn
 
-                loitem2.SeqNo = CInt(loResult2.Rows(0)(0))
-                loitem2.ErrorMessage = ""
+                loCountItem.SeqNo = CInt(loCountTable.Rows(0)(0))
+                loCountItem.ErrorMessage = ""
 
                 loResult = New List(Of R_ErrorStatusReturn)
-                loResult.Add(loitem2)
+                loResult.Add(loCountItem)
             Else
                 ' Pages are 1-based. For page 3 with size 20, the query takes the top 60 rows by
                 ' ISEQ_NO and keeps rows 41 to 60.
@@ -385,7 +385,7 @@ Public Class R_ProcessAndUploadBack
         Dim loObject As Object
         Dim lcPath As String
         Dim lcBasePath As String
-        Dim loAss As System.Reflection.Assembly
+        Dim loAssembly As System.Reflection.Assembly
         Dim callType As Type
         Dim loEx As New R_Exception
         Try
@@ -406,10 +406,10 @@ Public Class R_ProcessAndUploadBack
                 Exit Try
             End If
 
-            loAss = System.Reflection.Assembly.LoadFile(lcPath)
+            loAssembly = System.Reflection.Assembly.LoadFile(lcPath)
             ' Type lookup ignores case and returns Nothing instead of throwing, which the next
             ' check reports as EBC006.
-            callType = loAss.GetType(pcCompleteClass.Trim, False, True)
+            callType = loAssembly.GetType(pcCompleteClass.Trim, False, True)
 
             If callType Is Nothing Then
                 loEx.Add("EBC006", R_ExternalException.R_GetMessageError("EBC006").Trim)
